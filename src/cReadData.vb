@@ -157,7 +157,7 @@ Module cReadData
                             'set background color every second line
                             If i Mod 2 = 0 Then
                                 xlsx.Cells("A" & i & ":K" & i).Style.Fill.PatternType = OfficeOpenXml.Style.ExcelFillStyle.Solid
-                                xlsx.Cells("A" & i & ":K" & i).Style.Fill.BackgroundColor.SetColor(Drawing.Color.LightGray)
+                                xlsx.Cells("A" & i & ":K" & i).Style.Fill.BackgroundColor.SetColor(System.Drawing.Color.LightGray)
                             End If
                             i += 1
                         Next
