@@ -123,7 +123,27 @@ Public Class cElement
 
     End Function
 
+    ''' <summary>
+    ''' A preview of model space around this element, and the other elements when they are given. The
+    ''' window is squared to the smallest of cCFG.ElementPicSizes that holds it (the largest when none
+    ''' does), around its centre.
+    ''' </summary>
     Public Function getImage(ByRef AcadDoc As Document, OtherElements() As cElement) As Bitmap
+        Dim min As Point3d = LL
+        Dim max As Point3d = UR
+        If OtherElements IsNot Nothing Then
+            For Each el In OtherElements
+                min = New Point3d(Math.Min(min.X, el.LL.X), Math.Min(min.Y, el.LL.Y), 0)
+                max = New Point3d(Math.Max(max.X, el.UR.X), Math.Max(max.Y, el.UR.Y), 0)
+            Next
+        End If
+        Dim side As Double = Math.Max(max.X - min.X, max.Y - min.Y)
+        Dim siz As Double = cCFG.ElementPicSizes.Where(Function(s) s >= side).DefaultIfEmpty(cCFG.ElementPicSizes.Max).Min
+        Dim center As New Point3d((min.X + max.X) / 2, (min.Y + max.Y) / 2, 0)
+        Using ta As Transaction = AcadDoc.Database.TransactionManager.StartTransaction()
+            Dim msId As ObjectId = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(ta, AcadDoc.Database, OpenMode.ForRead).Id
+            Return TORTERIO.TORTERIOAcadConn.TORTERIOAcBlockPreview.getImage(AcadDoc, msId, New Point3d(center.X - siz / 2, center.Y - siz / 2, 0), New Point3d(center.X + siz / 2, center.Y + siz / 2, 0), cCFG.ImgSize, True, Nothing)
+        End Using
     End Function
     Shared Function List2Datatable(lst As List(Of cElement)) As DataTable
         Dim dt As New DataTable
