@@ -53,11 +53,16 @@ Public Class cWire
 
         pnts = New Point3dCollection
         ' Vertices are opened through the transaction and Z is forced to 0. The Polyline
-        ' constructor keeps the vertex Z and also stores extents, which this one does not.
+        ' constructor keeps the vertex Z.
         For Each id As ObjectId In poly
             Dim v As Vertex2d = ta.GetObject(id, OpenMode.ForRead)
             pnts.Add(New Point3d(v.Position.X, v.Position.Y, 0))
         Next
+        Try
+            pExtents = poly.GeometricExtents
+        Catch ex As Exception
+
+        End Try
     End Sub
     Private Sub LayerNameDecode()
         ' Example: "A_Wire_JUMPER_BU_15" gives category "Wire", name "JUMPER", colour "BU" and

@@ -6,6 +6,7 @@ Imports Teigha.Geometry
 Public Class ucMain
     Private Sub cmdRead_Click(sender As Object, e As EventArgs) Handles cmdRead.Click
 
+        cCFG.MarkTransparency = Val(txt_Transparency.Text)
         ' Reads the drawing first; every grid below is filled from the lists this call leaves in
         ' cReadData.
         cReadData.ReadData()
@@ -42,6 +43,7 @@ Public Class ucMain
         dgv_Cables.DataSource = cCableMarker.List2Datatable(cReadData.CableMarkers)
         RemoveHandler dgv_Cables.MainGrid.CellDoubleClick, AddressOf dgCableList_CellDoubleClick
         AddHandler dgv_Cables.MainGrid.CellDoubleClick, AddressOf dgCableList_CellDoubleClick
+        cReadData.ExportTerminalList()
 
         ' Runs after the grids are filled, so the lists show up even if image export fails.
         If chk_GenerateImg.Checked Then
