@@ -7,14 +7,12 @@ Namespace Teigha.Colors
     End Enum
 
     Public Class Color
-        Public ReadOnly Property ColorMethod As ColorMethod
         Public ReadOnly Property ColorIndex As Short
-        Private Sub New(method As ColorMethod, index As Short)
-            ColorMethod = method
+        Private Sub New(index As Short)
             ColorIndex = index
         End Sub
         Public Shared Function FromColorIndex(colorMethod As ColorMethod, colorIndex As Short) As Color
-            Return New Color(colorMethod, colorIndex)
+            Return New Color(colorIndex)
         End Function
     End Class
 

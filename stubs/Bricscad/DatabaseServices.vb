@@ -226,8 +226,6 @@ Namespace Teigha.DatabaseServices
         Inherits Curve
         Public Property StartPoint As Point3d
         Public Property EndPoint As Point3d
-        Public Sub New()
-        End Sub
         Public Sub New(startPoint As Point3d, endPoint As Point3d)
             Me.StartPoint = startPoint
             Me.EndPoint = endPoint
@@ -351,11 +349,6 @@ Namespace Teigha.DatabaseServices
         Public ReadOnly Property Name As String
             Get
                 Return pDefinition.Name
-            End Get
-        End Property
-        Public ReadOnly Property BlockTableRecord As ObjectId
-            Get
-                Return pDefinition.ObjectId
             End Get
         End Property
 

@@ -28,7 +28,6 @@ Namespace TORTERIO
             End Get
             Set(value As Object)
                 MainGrid.DataSource = value
-                SetEditable()
             End Set
         End Property
 
