@@ -201,7 +201,10 @@ Public Class cPhysicStart
                     ' A fixed block is inserted at unit scale on its named layer and also advances
                     ' newPos to its end point.
                     Dim idlay As ObjectId = createLayer(ta, doc.Database, pcp.Layername, 7, -1, 0, "", True, True, 0)
-                    Dim Blkref As BlockReference = ta.GetObject(BlockRefInsert(ta, ModelSpace, pcp.Blockname, newPos, idlay, New Scale3d(1, 1, 1), Rotation, True, MsgTypes.All), OpenMode.ForWrite, False, True)
+                    Dim newFixId As ObjectId = BlockRefInsert(ta, ModelSpace, pcp.Blockname, newPos, idlay, New Scale3d(1, 1, 1), Rotation, True, MsgTypes.All)
+                    ' As for a wiring block, a failed insert skips the step and newPos stays.
+                    If newFixId.IsNull Then Continue For
+                    Dim Blkref As BlockReference = ta.GetObject(newFixId, OpenMode.ForWrite, False, True)
                     newPos = GetEndPosFromBlk(Blkref, ta)
                 End If
             End If

@@ -264,7 +264,7 @@ Public Class PaletteTests
     End Sub
 
     <Fact>
-    Public Sub GeneratePhysics_FollowsTheStartBlocksDirectionAndEveryFilterCondition()
+    Public Sub GeneratePhysics_FollowsTheStartBlocksDirectionAndEveryFilterCondition_SkipsAMissingBlock()
         Dim uc = PhysicsDrawing("MRP_P_StartBlk_UP", "MRP_W_Relay|TYPE=K*#CAB=A1;SPACE=5;BLK=MRP_P_Rail|MRP_P_Rails")
         Click(uc.cmdRead)
         Dim relay = Placed("MRP_P_Relay").Single
@@ -272,6 +272,11 @@ Public Class PaletteTests
         Assert.Equal({1000.0, 0, Math.PI / 2}, {relay.Position.X, relay.Position.Y, relay.Rotation})
         Dim rail = Placed("MRP_P_Rail").Single
         Assert.Equal({1000.0, 25}, {Math.Round(rail.Position.X, 9), Math.Round(rail.Position.Y, 9)})
+
+        uc = PhysicsDrawing("MRP_P_StartBlk_RIGHT", "BLK=MRP_P_Missing|MRP_P_Rails;MRP_W_Relay|TYPE=Q*")
+        Click(uc.cmdRead)
+        Assert.Equal({"Q1@1000,0"}, Placed("MRP_P_Relay").Select(Function(b) Att(b, "Name") & "@" & b.Position.X & "," & b.Position.Y))
+        Assert.Empty(Messages)
     End Sub
 
     <Fact>
