@@ -75,9 +75,10 @@ Public Class cMain
             mydbtrans.Commit()
 
         Catch ex As Exception
+            MsgBox("Fehler beim Konvertieren von Linien " & ex.Message)
         Finally
-            mydbtrans.Dispose()
-            mydoclock.Dispose()
+            If Not mydbtrans Is Nothing Then mydbtrans.Dispose()
+            If Not mydoclock Is Nothing Then mydoclock.Dispose()
         End Try
 
     End Sub

@@ -89,8 +89,8 @@ Public Class ucMain
         Catch ex As Exception
             MsgBox("Fehler beim erstellen der Stückliste aus Selektion")
         Finally
-            trans.Dispose()
-            lock.Dispose()
+            If Not trans Is Nothing Then trans.Dispose()
+            If Not lock Is Nothing Then lock.Dispose()
         End Try
     End Sub
 
@@ -290,8 +290,8 @@ Public Class ucMain
         Catch ex As Exception
 
         Finally
-            trans.Dispose()
-            lock.Dispose()
+            If Not trans Is Nothing Then trans.Dispose()
+            If Not lock Is Nothing Then lock.Dispose()
         End Try
 
 
@@ -344,8 +344,8 @@ Public Class ucMain
         Catch ex As Exception
             MsgBox("Fehler beim erstellen der Stückliste aus Selektion")
         Finally
-            trans.Dispose()
-            lock.Dispose()
+            If Not trans Is Nothing Then trans.Dispose()
+            If Not lock Is Nothing Then lock.Dispose()
         End Try
     End Sub
 

@@ -23,6 +23,11 @@ Public Class CommandTests
         Assert.Equal({Pt(0, 0), Pt(10, 5)}, Enumerable.Range(0, polys(0).NumberOfVertices).Select(Function(i) polys(0).GetPoint3dAt(i)))
         Assert.Equal({"0"}, Entities(Of Line)().Select(Function(l) l.Layer))
 
+        Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument = Nothing
+        WatchMessages()
+        RunCommand("TORTERIO_Line2Poly")
+        Assert.StartsWith("Fehler beim Konvertieren von Linien", Messages.Single)
+
         RunCommand("TORTERIO_VertLoad")
         Assert.Null(GetType(cMain).GetProperty("pVertPalette", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing))
     End Sub

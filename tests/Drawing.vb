@@ -123,14 +123,18 @@ Module Drawing
         Next
     End Sub
 
+    Public Sub WatchMessages()
+        Messages.Clear()
+        BoxCloser.Start()
+    End Sub
+
     ''' <summary>
     ''' The palette as the user sees it. Its command runs the registration check first, which refuses,
     ''' so the palette is made here behind it.
     ''' </summary>
     Public Function OpenPalette() As ucMain
         cMain.Load()
-        Messages.Clear()
-        BoxCloser.Start()
+        WatchMessages()
         Dim uc As New ucMain
         Dim f As New Form With {.Width = 900, .Height = 1100}
         f.Controls.Add(uc)

@@ -303,6 +303,10 @@ Public Class PaletteTests
         g.BindingContext(g.DataSource).EndCurrentEdit()
         Assert.Equal({"Pump", "K1"}, {Att(k1, "FUNCTION_A2"), Att(k1, "Name")})
         Assert.Empty(Messages)
+
+        Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument = Nothing
+        Click(uc.cmd_FillPartsListFromSelection)
+        Assert.Equal({"Fehler beim erstellen der Stückliste aus Selektion"}, Messages)
     End Sub
 
     <Fact>
