@@ -207,14 +207,15 @@ Public Class cCableMarker
         ixs = New List(Of cWire)
         For Each w As cWire In wirelist
             If w.Points IsNot Nothing AndAlso w.Points.Count > 0 Then
-                ' A wire with a single point has no segment to test. Each segment is tested, so a
-                ' wire that crosses the line more than once is added once per crossing.
+                ' A wire with a single point has no segment to test. Segments are tested in order
+                ' and the first crossing counts, so a wire that crosses the line twice is added once.
                 For i As Integer = 0 To w.Points.Count - 2
                     Dim ix As Point3d = mMath.IntersectionVector(sPnt, ePnt, w.Points.Item(i), w.Points.Item(i + 1), False, False, True)
                     If mMath.PointOnLine(sPnt, ePnt, ix) Then
                         ixs.Add(w)
                         w.CableMark = Me
                         w.pDist2CableMarker = mMath.GetDist2d(ix, sPnt)
+                        Exit For
                     End If
                 Next
             End If
