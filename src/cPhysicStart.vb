@@ -209,7 +209,7 @@ Public Class cPhysicStart
                 End If
             End If
         Next
-
+        Return True
     End Function
 
     ''' <summary>
@@ -219,12 +219,19 @@ Public Class cPhysicStart
     Function GetEndPosFromBlk(blk As BlockReference, ta As Transaction) As Point3d
         Dim list As New DBObjectCollection
         blk.Explode(list)
-        For Each ent As Entity In list
-            If TypeOf ent Is BlockReference AndAlso CType(ent, BlockReference).Name.ToLower = cCFG.PhysicsEndPntBlkName.ToLower Then
-                Return CType(ent, BlockReference).Position
-            End If
-        Next
-        Return blk.Position
+        Try
+            For Each ent As Entity In list
+                If TypeOf ent Is BlockReference AndAlso CType(ent, BlockReference).Name.ToLower = cCFG.PhysicsEndPntBlkName.ToLower Then
+                    Return CType(ent, BlockReference).Position
+                End If
+            Next
+            Return blk.Position
+        Finally
+            ' The exploded pieces belong to no drawing and are released.
+            For Each ent As DBObject In list
+                ent.Dispose()
+            Next
+        End Try
     End Function
 
     ''' <summary>

@@ -205,9 +205,10 @@ Module cReadData
             Dim db As Database = doc.Database
             Dim btr As BlockTableRecord = getModelSpace(ta, db, OpenMode.ForRead)
             For Each acid As ObjectId In btr
-                Dim ent As Entity = ta.GetObject(acid, OpenMode.ForWrite)
-                ' Alpha 255 is fully opaque. Any exception ends the loop and is swallowed, so
-                ' later entities keep their transparency.
+                Dim ent As Entity = ta.GetObject(acid, OpenMode.ForWrite, False, True)
+                ' Alpha 255 is fully opaque. Entities on locked layers are opened too. Any
+                ' exception ends the loop and is swallowed, so later entities keep their
+                ' transparency.
                 Dim alpha As Byte = 255
                 ent.Transparency = New Transparency(alpha)
             Next
@@ -226,7 +227,7 @@ Module cReadData
                             ' HandleLst holds handles as hexadecimal strings.
                             Dim cur_handle As Handle = New Handle(Convert.ToInt64(wire.HandleLst(i), 16))
                             Dim objid As ObjectId = doc.Database.GetObjectId(False, cur_handle, 0)
-                            Dim ent As Entity = ta.GetObject(objid, OpenMode.ForWrite)
+                            Dim ent As Entity = ta.GetObject(objid, OpenMode.ForWrite, False, True)
                             ' Maps a percentage to an alpha byte where 255 is opaque. Example:
                             ' MarkTransparency 60 gives 255*40/100 = 102. Values outside 0..100 do
                             ' not fit a Byte, and the exception is swallowed, which stops marking
@@ -347,6 +348,7 @@ Module cReadData
                         Dim img As Image = elem.getImage(doc, Nothing)
                         ' One bitmap per element, named after the element.
                         img.Save(Path.Combine(targtroot, elem.Name & ".bmp"))
+                        img.Dispose()
 
                     End If
                 Next
@@ -362,12 +364,13 @@ Module cReadData
                         If grp.Group(0).GenImage Then
                             Dim img As Image = grp.Group(0).getImage(doc, grp.Group.ToArray)
                             img.Save(Path.Combine(targtroot, grp.TerminalName & ".bmp"))
+                            img.Dispose()
                         End If
                     Next
                 End If
             End If
         Catch ex As Exception
-
+            MsgBox("Fehler beim Exportieren der Elementbilder." & vbCrLf & ex.Message)
         End Try
     End Sub
 
@@ -722,8 +725,8 @@ Module cReadData
 
     End Function
     ''' <summary>
-    ''' Returns Nothing when the selection is empty or an exception is swallowed. Callers must check
-    ''' for Nothing, as ReadData does before WorkWires.
+    ''' Returns Nothing when the selection is empty or after an error, which is shown. Callers must
+    ''' check for Nothing, as ReadData does before WorkWires.
     ''' </summary>
     Public Function ReadAllElems(ByVal doc As Document, ByVal ta As Transaction) As List(Of cElement)
         Dim Element As List(Of cElement)
@@ -758,6 +761,8 @@ Module cReadData
                                         acblkref.Erase()
                                     End If
                                 End If
+                                ' Exploded pieces that were not added to the drawing are released.
+                                If ent.Database Is Nothing Then ent.Dispose()
                             Next
                             ' An element is added even when it has no CP blocks. It is skipped
                             ' only when the explode yields nothing.
@@ -771,7 +776,8 @@ Module cReadData
 
 
         Catch ex As Exception
-
+            MsgBox("Fehler beim auslesen der Elemente." & vbCrLf & ex.Message)
+            Element = Nothing
         End Try
         Return Element
     End Function

@@ -110,6 +110,7 @@ Namespace Teigha.DatabaseServices
     End Class
 
     Public MustInherit Class DBObject
+        Implements IDisposable
         Public Property Database As Database
             Get
                 Return pDatabase
@@ -146,6 +147,11 @@ Namespace Teigha.DatabaseServices
         End Property
         Public Sub [Erase]()
             pErased = True
+        End Sub
+        ''' <summary>
+        ''' Nothing to release: the stand-in holds no native memory.
+        ''' </summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
         ''' <summary>
         ''' A copy that belongs to no database yet.
