@@ -50,7 +50,7 @@ Partial Class ucMain
         Me.Label1 = New System.Windows.Forms.Label()
         Me.tpCableList = New System.Windows.Forms.TabPage()
         Me.dgv_Cables = New TORTERIO.DataVisualizer()
-        Me.object_ad9f175e_a140_4ac1_8b65_d9e2fdbe4f00 = New System.Windows.Forms.BindingNavigator(Me.components)
+        Me.navCables = New System.Windows.Forms.BindingNavigator(Me.components)
         Me.chk_GenerateImg = New System.Windows.Forms.CheckBox()
         Me.chk_GenPhysics = New System.Windows.Forms.CheckBox()
         Me.cmd_ConvLine2Poly = New System.Windows.Forms.Button()
@@ -67,7 +67,7 @@ Partial Class ucMain
         Me.tbCFG.SuspendLayout()
         Me.tpCableList.SuspendLayout()
         Me.dgv_Cables.SuspendLayout()
-        CType(Me.object_ad9f175e_a140_4ac1_8b65_d9e2fdbe4f00, System.ComponentModel.ISupportInitialize).BeginInit()
+        CType(Me.navCables, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.SuspendLayout()
         '
         'cmdRead
@@ -333,7 +333,7 @@ Partial Class ucMain
         '
         'dgv_Cables
         '
-        Me.dgv_Cables.Controls.Add(Me.object_ad9f175e_a140_4ac1_8b65_d9e2fdbe4f00)
+        Me.dgv_Cables.Controls.Add(Me.navCables)
         Me.dgv_Cables.DataSource = Nothing
         Me.dgv_Cables.DefaultCategoryName = "Themenfelder"
         Me.dgv_Cables.Dock = System.Windows.Forms.DockStyle.Fill
@@ -346,23 +346,23 @@ Partial Class ucMain
         Me.dgv_Cables.Size = New System.Drawing.Size(792, 997)
         Me.dgv_Cables.TabIndex = 3
         '
-        'object_ad9f175e_a140_4ac1_8b65_d9e2fdbe4f00
+        'navCables
         '
-        Me.object_ad9f175e_a140_4ac1_8b65_d9e2fdbe4f00.AddNewItem = Nothing
-        Me.object_ad9f175e_a140_4ac1_8b65_d9e2fdbe4f00.CountItem = Nothing
-        Me.object_ad9f175e_a140_4ac1_8b65_d9e2fdbe4f00.DeleteItem = Nothing
-        Me.object_ad9f175e_a140_4ac1_8b65_d9e2fdbe4f00.Dock = System.Windows.Forms.DockStyle.Bottom
-        Me.object_ad9f175e_a140_4ac1_8b65_d9e2fdbe4f00.ImageScalingSize = New System.Drawing.Size(24, 24)
-        Me.object_ad9f175e_a140_4ac1_8b65_d9e2fdbe4f00.Location = New System.Drawing.Point(0, 972)
-        Me.object_ad9f175e_a140_4ac1_8b65_d9e2fdbe4f00.MoveFirstItem = Nothing
-        Me.object_ad9f175e_a140_4ac1_8b65_d9e2fdbe4f00.MoveLastItem = Nothing
-        Me.object_ad9f175e_a140_4ac1_8b65_d9e2fdbe4f00.MoveNextItem = Nothing
-        Me.object_ad9f175e_a140_4ac1_8b65_d9e2fdbe4f00.MovePreviousItem = Nothing
-        Me.object_ad9f175e_a140_4ac1_8b65_d9e2fdbe4f00.Name = "object_ad9f175e_a140_4ac1_8b65_d9e2fdbe4f00"
-        Me.object_ad9f175e_a140_4ac1_8b65_d9e2fdbe4f00.PositionItem = Nothing
-        Me.object_ad9f175e_a140_4ac1_8b65_d9e2fdbe4f00.Size = New System.Drawing.Size(792, 25)
-        Me.object_ad9f175e_a140_4ac1_8b65_d9e2fdbe4f00.TabIndex = 21
-        Me.object_ad9f175e_a140_4ac1_8b65_d9e2fdbe4f00.Text = "BindingNavigator1"
+        Me.navCables.AddNewItem = Nothing
+        Me.navCables.CountItem = Nothing
+        Me.navCables.DeleteItem = Nothing
+        Me.navCables.Dock = System.Windows.Forms.DockStyle.Bottom
+        Me.navCables.ImageScalingSize = New System.Drawing.Size(24, 24)
+        Me.navCables.Location = New System.Drawing.Point(0, 972)
+        Me.navCables.MoveFirstItem = Nothing
+        Me.navCables.MoveLastItem = Nothing
+        Me.navCables.MoveNextItem = Nothing
+        Me.navCables.MovePreviousItem = Nothing
+        Me.navCables.Name = "navCables"
+        Me.navCables.PositionItem = Nothing
+        Me.navCables.Size = New System.Drawing.Size(792, 25)
+        Me.navCables.TabIndex = 21
+        Me.navCables.Text = "BindingNavigator1"
         '
         'chk_GenerateImg
         '
@@ -429,7 +429,7 @@ Partial Class ucMain
         Me.tpCableList.ResumeLayout(False)
         Me.dgv_Cables.ResumeLayout(False)
         Me.dgv_Cables.PerformLayout()
-        CType(Me.object_ad9f175e_a140_4ac1_8b65_d9e2fdbe4f00, System.ComponentModel.ISupportInitialize).EndInit()
+        CType(Me.navCables, System.ComponentModel.ISupportInitialize).EndInit()
         Me.ResumeLayout(False)
         Me.PerformLayout()
 
@@ -464,7 +464,7 @@ Partial Class ucMain
     Friend WithEvents chk_GenPhysics As System.Windows.Forms.CheckBox
     Friend WithEvents tpCableList As System.Windows.Forms.TabPage
     Friend WithEvents dgv_Cables As TORTERIO.DataVisualizer
-    Friend WithEvents object_ad9f175e_a140_4ac1_8b65_d9e2fdbe4f00 As System.Windows.Forms.BindingNavigator
+    Friend WithEvents navCables As System.Windows.Forms.BindingNavigator
     Friend WithEvents cmd_ConvLine2Poly As System.Windows.Forms.Button
     Friend WithEvents cmd_CleanDWg As System.Windows.Forms.Button
 End Class
