@@ -204,7 +204,6 @@ Public Class cCableMarker
         Dim sPnt As Point3d = Me.Position
         Dim ePnt As Point3d = Me.EndMarker.Position
         Dim ixs As New List(Of cWire)
-        ixs = New List(Of cWire)
         For Each w As cWire In wirelist
             If w.Points IsNot Nothing AndAlso w.Points.Count > 0 Then
                 ' A wire with a single point has no segment to test. Segments are tested in order
@@ -248,7 +247,7 @@ Public Class cCableMarker
         ' wires leaves the fourth wire's colour unchanged. Marks beyond the number of wires are
         ' ignored.
         If Me.pwireMarks <> String.Empty Then
-            Dim splitw() As String = Me.pwireMarks.Split(CChar(";"))
+            Dim splitw() As String = Me.pwireMarks.Split(";"c)
             For i As Integer = 0 To wires.Count - 1
                 If i < splitw.Length Then wires.Item(i).WireColor = splitw(i)
             Next

@@ -108,7 +108,7 @@ Public Class cPhysicStart
         Dim ModelSpace As BlockTableRecord = getModelSpace(ta, doc.Database, OpenMode.ForWrite)
         Dim arrCodes As String() = Code.Split(";")
         Dim newPos As Point3d = Pos
-        Dim vt As ViewTable = CType(ta.GetObject(doc.Database.ViewTableId, OpenMode.ForWrite), ViewTable)
+        Dim vt As ViewTable = ta.GetObject(doc.Database.ViewTableId, OpenMode.ForWrite)
 
         For Each sCode As String In arrCodes
             If sCode <> String.Empty Then
@@ -132,13 +132,11 @@ Public Class cPhysicStart
                                 ' The next block starts at this block's end point.
                                 newPos = GetEndPosFromBlk(BlkRef, ta)
                                 For Each attref As ObjectId In BlockrefWiring.AttributeCollection
-                                    Dim objId As ObjectId = attref
-                                    Dim att As AttributeReference = ta.GetObject(objId, OpenMode.ForWrite)
+                                    Dim att As AttributeReference = ta.GetObject(attref, OpenMode.ForWrite)
                                     BlockRefSetAttValue(ta, BlkRef.AttributeCollection, att.Tag, att.TextString, False, False)
                                 Next
                                 BlockRefSetAttValue(ta, BlkRef.AttributeCollection, cCFG.AutoGenAttName, "X", False, False)
 
-                                Dim ViewJMPName1 = "JMP_" & BlockrefWiring.Handle.ToString
                                 ' An existing view with this name is erased first, so the name can
                                 ' be reused.
                                 If vt.Has("JMP_" & BlockrefWiring.Handle.ToString) Then ta.GetObject(vt("JMP_" & BlockrefWiring.Handle.ToString), OpenMode.ForWrite).Erase()
@@ -166,7 +164,6 @@ Public Class cPhysicStart
                                 BlockrefWiring.Hyperlinks.Add(myHyperlink)
 
 
-                                Dim ViewJMPName = "JMP_" & BlkRef.Handle.ToString
                                 If vt.Has("JMP_" & BlkRef.Handle.ToString) Then ta.GetObject(vt("JMP_" & BlkRef.Handle.ToString), OpenMode.ForWrite).Erase()
                                 Dim vtrNew2 As New ViewTableRecord
                                 vtrNew2.Name = "JMP_" & BlkRef.Handle.ToString

@@ -282,7 +282,6 @@ Module cReadData
             Dim doc As Document = Application.DocumentManager.MdiActiveDocument
             ta = doc.Database.TransactionManager.StartTransaction()
             doclock = doc.LockDocument
-            Dim sds As Document = Application.DocumentManager.MdiActiveDocument
             Dim ss As SelectionSet = getSelectionSet_ByBlockNames(doc.Editor, "MRP_P_*", "*", True, False, "")
             If ss IsNot Nothing AndAlso ss.Count > 0 Then
 
@@ -302,7 +301,7 @@ Module cReadData
 
             'nun create physic auslösen
             For Each phys In PhysStartBlks
-                phys.generatePhysics(sds, ta, ElementList)
+                phys.generatePhysics(doc, ta, ElementList)
             Next
             ta.Commit()
 
@@ -497,8 +496,6 @@ Module cReadData
         End Try
     End Function
     Private Sub WorkCables()
-        Dim wire_lst As New List(Of cWire)
-        Dim after_jumpHandleexists As New Specialized.StringCollection
         If CableMarkers IsNot Nothing AndAlso CableMarkers.Count > 0 Then
             For Each cable In CableMarkers
                 ' Cable markers link to the merged wire list, so this must run after WorkWires.

@@ -34,8 +34,6 @@ Public Class ucMain
         RemoveHandler dv_Parts.MainGrid.CellDoubleClick, AddressOf dgPartList_CellDoubleClick
         AddHandler dv_Parts.MainGrid.CellDoubleClick, AddressOf dgPartList_CellDoubleClick
 
-        dgTermList.DataSource = tmpBs
-
         RemoveHandler dv_wireList.MainGrid.CellDoubleClick, AddressOf dgList_CellDoubleClick
         AddHandler dv_wireList.MainGrid.CellDoubleClick, AddressOf dgList_CellDoubleClick
 
