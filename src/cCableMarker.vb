@@ -98,7 +98,7 @@ Public Class cConnectionpoint
     Public Sub New(cpBlk As BlockReference, ParentBlk As BlockReference, ta As Transaction, tElement As cElement)
         Me.pHandle = cpBlk.Handle.ToString
         Me.pParentHandle = ParentBlk.Handle.ToString
-        Me.pCabinname = TORTERIOAcadConn.TORTERIOAcTools.BlockRefGetAttValue(ta, ParentBlk.AttributeCollection, "Cabinname")
+        Me.pCabinname = TORTERIOAcadConn.TORTERIOAcTools.BlockRefGetAttValue(ta, ParentBlk.AttributeCollection, cCFG.ATT_Cabinname)
         Me.pID = GenID(cpBlk, ParentBlk, ta)
         Me.Pos = cpBlk.Position
         Me.pElement = tElement
@@ -106,7 +106,7 @@ Public Class cConnectionpoint
     Public Sub New(cpBlk As BlockReference, ParentBlk As BlockReference, ta As Transaction, tCableMarker As cCableMarker)
         Me.pHandle = cpBlk.Handle.ToString
         Me.pParentHandle = ParentBlk.Handle.ToString
-        Me.pCabinname = TORTERIOAcadConn.TORTERIOAcTools.BlockRefGetAttValue(ta, ParentBlk.AttributeCollection, "Cabinname")
+        Me.pCabinname = TORTERIOAcadConn.TORTERIOAcTools.BlockRefGetAttValue(ta, ParentBlk.AttributeCollection, cCFG.ATT_Cabinname)
         Me.pID = GenID(cpBlk, ParentBlk, ta)
         Me.Pos = cpBlk.Position
         Me.pCableMarker = tCableMarker

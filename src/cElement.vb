@@ -23,8 +23,8 @@ Public Class cElement
         ' Example: "ABC_W_1" becomes "ABC_P_1".
         pBlockNamePhys = pBlockNameWiring.Replace("_W_", "_P_")
         pHandleWiring = blk.Handle.ToString
-        pName = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.BlockRefGetAttValue(ta, blk.AttributeCollection, "Name")
-        pCabinName = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.BlockRefGetAttValue(ta, blk.AttributeCollection, "Cabinname")
+        pName = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.BlockRefGetAttValue(ta, blk.AttributeCollection, cCFG.Att_ElemName)
+        pCabinName = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.BlockRefGetAttValue(ta, blk.AttributeCollection, cCFG.ATT_Cabinname)
 
         'Read all Attributes into Dictionary
         For Each id As ObjectId In blk.AttributeCollection
