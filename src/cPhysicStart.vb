@@ -34,10 +34,10 @@ Public Class cPhysicStart
         Pos = blk.Position
         ' The direction is the name part after the last "_", so "X1_UP" gives "UP". With no "_"
         ' the whole name is used.
-        Dim cal As String = blk.Name.Substring(blk.Name.LastIndexOf("_") + 1)
+        Dim direction As String = blk.Name.Substring(blk.Name.LastIndexOf("_") + 1)
         ' RIGHT 0, UP π/2, LEFT π, DOWN 3π/2; any other suffix stays 0. The block rotation is then
         ' added, so an UP block rotated by π/2 ends at π.
-        Select Case cal.ToUpper
+        Select Case direction.ToUpper
             Case "RIGHT"
                 Rotation = 0.0
             Case "UP"
@@ -124,10 +124,10 @@ Public Class cPhysicStart
                                 ' The physical layer is the wiring layer with "_W_" replaced by
                                 ' "_P_", so "A_W_1" becomes "A_P_1".
                                 Dim NewLayerId As ObjectId = createLayer(ta, doc.Database, BlockrefWiring.Layer.Replace("_W_", "_P_"), 7, -1, 0, "", True, True, 0)
-                                Dim newblkhandles As ObjectId = BlockRefInsert(ta, ModelSpace, Elem.BlocknamePhys, newPos, NewLayerId, BlockrefWiring.ScaleFactors, Rotation, True, MsgTypes.All)
+                                Dim newBlkId As ObjectId = BlockRefInsert(ta, ModelSpace, Elem.BlocknamePhys, newPos, NewLayerId, BlockrefWiring.ScaleFactors, Rotation, True, MsgTypes.All)
                                 ' A failed insert skips the element and newPos stays where it is.
-                                If newblkhandles.IsNull Then Continue For
-                                Dim BlkRef As BlockReference = ta.GetObject(newblkhandles, OpenMode.ForWrite)
+                                If newBlkId.IsNull Then Continue For
+                                Dim BlkRef As BlockReference = ta.GetObject(newBlkId, OpenMode.ForWrite)
 
                                 ' The next block starts at this block's end point.
                                 newPos = GetEndPosFromBlk(BlkRef, ta)

@@ -38,12 +38,12 @@ Module cReadData
                 ' One worksheet per TerminalName, with elements sorted by name inside each group.
                 ' Elements with an empty TerminalName are not exported. Group keys are distinct,
                 ' so the sheet names do not collide.
-                Dim groupNames = (From elem As cElement In ElementList
+                Dim terminalGroups = (From elem As cElement In ElementList
                     Where elem.TerminalName <> String.Empty
                     Order By elem.Name
                     Group By elem.TerminalName Into Group).ToList
-                If groupNames.Count > 0 Then
-                    For Each grp In groupNames
+                If terminalGroups.Count > 0 Then
+                    For Each grp In terminalGroups
                         Dim xlsx As ExcelWorksheet = xlXpack.Workbook.Worksheets.Add(grp.TerminalName)
                         xlsx.Cells("A" & 1).Value = "Function"
                         xlsx.Cells("A" & 1).Style.Font.Bold = True
@@ -352,12 +352,12 @@ Module cReadData
                     End If
                 Next
                 'Now also export the bridged elements
-                Dim groupNames = (From elem As cElement In ElementList
-                                  Where elem.TerminalName <> String.Empty
-                                  Order By elem.Name
-                                  Group By elem.TerminalName Into Group).ToList
-                If groupNames.Count > 0 Then
-                    For Each grp In groupNames
+                Dim terminalGroups = (From elem As cElement In ElementList
+                                      Where elem.TerminalName <> String.Empty
+                                      Order By elem.Name
+                                      Group By elem.TerminalName Into Group).ToList
+                If terminalGroups.Count > 0 Then
+                    For Each grp In terminalGroups
                         ' For bridged terminals, the first element's GenImage flag decides for the
                         ' whole group. The whole group is passed to getImage.
                         If grp.Group(0).GenImage Then
@@ -522,36 +522,36 @@ Module cReadData
                 Dim endjmp As cJumpBlock = getJumpblkByPos(wire.Points(wire.Points.Count - 1))
 
                 If startjmp IsNot Nothing AndAlso startjmp.RemoteBlk IsNot Nothing Then
-                    Dim w3 As cWire = startjmp.RemoteBlk.getWire(wireList)
-                    If w3 IsNot Nothing Then
-                        wire.HandleLst.Add(w3.HandleLst(0))
-                        after_jumpHandleexists.Add(w3.HandleLst(0))
+                    Dim remoteWire As cWire = startjmp.RemoteBlk.getWire(wireList)
+                    If remoteWire IsNot Nothing Then
+                        wire.HandleLst.Add(remoteWire.HandleLst(0))
+                        after_jumpHandleexists.Add(remoteWire.HandleLst(0))
                         'add the other wire handles
-                        If GetDist2d(startjmp.RemoteBlk.Pos, w3.Points(0)) < GetDist2d(startjmp.RemoteBlk.Pos, w3.Points(w3.Points.Count - 1)) Then
-                            For Each pt As Point3d In w3.Points
+                        If GetDist2d(startjmp.RemoteBlk.Pos, remoteWire.Points(0)) < GetDist2d(startjmp.RemoteBlk.Pos, remoteWire.Points(remoteWire.Points.Count - 1)) Then
+                            For Each pt As Point3d In remoteWire.Points
                                 wire.Points.Insert(0, pt)
                             Next
                         Else
-                            For i = w3.Points.Count - 1 To 0 Step -1
-                                wire.Points.Insert(0, w3.Points(i))
+                            For i = remoteWire.Points.Count - 1 To 0 Step -1
+                                wire.Points.Insert(0, remoteWire.Points(i))
                             Next
 
                         End If
                     End If
                 End If
                 If endjmp IsNot Nothing AndAlso endjmp.RemoteBlk IsNot Nothing Then
-                    Dim w3 As cWire = endjmp.RemoteBlk.getWire(wireList)
-                    If w3 IsNot Nothing Then
-                        wire.HandleLst.Add(w3.HandleLst(0))
-                        after_jumpHandleexists.Add(w3.HandleLst(0))
+                    Dim remoteWire As cWire = endjmp.RemoteBlk.getWire(wireList)
+                    If remoteWire IsNot Nothing Then
+                        wire.HandleLst.Add(remoteWire.HandleLst(0))
+                        after_jumpHandleexists.Add(remoteWire.HandleLst(0))
                         'add the other wire handles
-                        If GetDist2d(endjmp.RemoteBlk.Pos, w3.Points(0)) < GetDist2d(endjmp.RemoteBlk.Pos, w3.Points(w3.Points.Count - 1)) Then
-                            For Each pt As Point3d In w3.Points
+                        If GetDist2d(endjmp.RemoteBlk.Pos, remoteWire.Points(0)) < GetDist2d(endjmp.RemoteBlk.Pos, remoteWire.Points(remoteWire.Points.Count - 1)) Then
+                            For Each pt As Point3d In remoteWire.Points
                                 wire.Points.Add(pt)
                             Next
                         Else
-                            For i = w3.Points.Count - 1 To 0 Step -1
-                                wire.Points.Add(w3.Points(i))
+                            For i = remoteWire.Points.Count - 1 To 0 Step -1
+                                wire.Points.Add(remoteWire.Points(i))
                             Next
 
                         End If

@@ -66,17 +66,17 @@ Public Class cWire
     End Sub
     Private Sub LayerNameDecode()
         ' Example: "A_Wire_JUMPER_BU_15" gives category "Wire", name "JUMPER", colour "BU" and
-        ' size 1.5. At least three parts are needed, or lel(2) throws.
-        Dim lel = pLayername.Split("_")
-        pCategory = lel(1) 'Wire
-        pName = lel(2)
+        ' size 1.5. At least three parts are needed, or layerParts(2) throws.
+        Dim layerParts = pLayername.Split("_")
+        pCategory = layerParts(1) 'Wire
+        pName = layerParts(2)
 
         ' With three or four parts, colour stays Nothing and size stays 0.
-        If lel.Length < 5 Then Exit Sub
-        pColor = lel(3)
+        If layerParts.Length < 5 Then Exit Sub
+        pColor = layerParts(3)
         ' The layer stores tenths, so "15" becomes 1.5. Val returns 0 for text that is not
         ' numeric.
-        pSize = 0.1 * Val(lel(4))
+        pSize = 0.1 * Val(layerParts(4))
 
     End Sub
     Public Property HandleLst As Specialized.StringCollection
